@@ -54,12 +54,12 @@ Public Class License
 
     End Enum
 
-    <StructLayout(LayoutKind.Explicit)>
+    <StructLayout(LayoutKind.Sequential)>
     Private Structure APP_INFO
         ''' <summary>
-        ''' Offsets must match the native layout exactly: AppName takes bytes 0-31, AppTitle
-        ''' 32-95, then four 4-byte integers end at 112. Resizing a string field means shifting
-        ''' every offset after it. ByValTStr keeps at most SizeConst-1 characters plus a
+        ''' Fields are laid out in order and must match the native layout exactly: AppName takes
+        ''' bytes 0-31, AppTitle 32-95, then four 4-byte integers end at 112. The FieldOffset
+        ''' values record those offsets; resizing a string field shifts every offset after it. ByValTStr keeps at most SizeConst-1 characters plus a
         ''' terminator, so AppName holds 31 characters.
         ''' </summary>
         <FieldOffset(0), MarshalAs(UnmanagedType.ByValTStr, SizeConst:=32)>
@@ -81,11 +81,11 @@ Public Class License
         <FieldOffset(0)>
         Public NEEDSTRUCTURE As Short
     End Structure
-    <StructLayout(LayoutKind.Explicit)>
+    <StructLayout(LayoutKind.Sequential)>
     Private Structure REG_INFO
         ''' <summary>
-        ''' The fields fill 32+48+48+128 = 256 bytes, and each offset is the sum of the sizes
-        ''' before it.
+        ''' The fields, laid out in order, fill 32+48+48+128 = 256 bytes, and each offset is the
+        ''' sum of the sizes before it.
         ''' </summary>
         <FieldOffset(0), MarshalAs(UnmanagedType.ByValTStr, SizeConst:=32)>
         Public SerialNumber As String
@@ -101,15 +101,15 @@ Public Class License
     Private Declare Function LKS_ABOUT Lib "iiwSRLX.DLL" (ByVal hWnd As Integer, ByRef lpsAppInfo As APP_INFO, ByRef lpsRegInfo As REG_INFO) As Integer
     Private Declare Function LKS_CHECK Lib "iiwSRLX.DLL" (ByVal hWnd As Integer, ByRef lpsAppInfo As APP_INFO, ByRef lpsRegInfo As REG_INFO) As Integer
     Private Declare Function LKS_UPDATE Lib "iiwSRLX.DLL" (ByVal hWnd As Integer, ByRef lpsAppInfo As APP_INFO, ByRef lpsRegInfo As REG_INFO) As Integer
-    Private Declare Function LKS_REFRESH Lib "iiwSRLX.DLL" (ByVal hWnd As Integer, ByRef szApplication As String, ByRef lpdwUserID As Integer) As Integer
-    Private Declare Function LKS_CLEAR Lib "iiwSRLX.DLL" (ByVal hWnd As Integer, ByRef szApplication As String, ByRef lpdwUserID As Integer, ByVal wValue As Integer) As Integer
+    Private Declare Function LKS_REFRESH Lib "iiwSRLX.DLL" (ByVal hWnd As Integer, ByVal szApplication As String, ByRef lpdwUserID As Integer) As Integer
+    Private Declare Function LKS_CLEAR Lib "iiwSRLX.DLL" (ByVal hWnd As Integer, ByVal szApplication As String, ByRef lpdwUserID As Integer, ByVal wValue As Integer) As Integer
     Private Declare Function LKS_STARTUP Lib "iiwSRLX.DLL" (ByVal hWnd As Integer, ByRef lpsAppInfo As APP_INFO, ByRef lpsRegInfo As REG_INFO, ByVal dwShowDlg As Integer) As Integer
-    Private Declare Function CSN Lib "iiwSRLX.DLL" (ByRef szApplication As String) As Integer
-    Private Declare Function GET_ERROR_STRING Lib "iiwSRLX.DLL" (ByVal dwErrorCode As Integer, ByRef szErrBuf As String, ByVal dwErrBufLen As Integer) As Integer
+    Private Declare Function CSN Lib "iiwSRLX.DLL" (ByVal szApplication As String) As Integer
+    Private Declare Function GET_ERROR_STRING Lib "iiwSRLX.DLL" (ByVal dwErrorCode As Integer, ByVal szErrBuf As String, ByVal dwErrBufLen As Integer) As Integer
     ' Windowless Library API
-    Private Declare Function DO_CHECK Lib "iiwSRLX.DLL" (ByRef szApplication As String, ByVal dwMajorVersion As Integer) As Integer
-    Private Declare Function DO_REFRESH Lib "iiwSRLX.DLL" (ByRef szApplication As String, ByRef lpdwUserID As Integer) As Integer
-    Private Declare Function DO_CLEAR Lib "iiwSRLX.DLL" (ByRef szApplication As String, ByRef lpdwUserID As Integer) As Integer
+    Private Declare Function DO_CHECK Lib "iiwSRLX.DLL" (ByVal szApplication As String, ByVal dwMajorVersion As Integer) As Integer
+    Private Declare Function DO_REFRESH Lib "iiwSRLX.DLL" (ByVal szApplication As String, ByRef lpdwUserID As Integer) As Integer
+    Private Declare Function DO_CLEAR Lib "iiwSRLX.DLL" (ByVal szApplication As String, ByRef lpdwUserID As Integer) As Integer
 #Enable Warning IDE1006 ' Naming Styles
 
 #End Region
@@ -145,6 +145,9 @@ Public Class License
 #Region "  Constructor  "
     'CONSTRUCTOR
     Sub New()
+        ''' ---------------------------------- EventLogging -- BEGIN
+        moEventLogger = New Utility.EventLog.Logger(moBuildInfo.ProductName)
+        ''' ---------------------------------- EventLogging -- END
         SetDefaultAppInfo()
 
         mintErrorCode = 0
@@ -246,10 +249,10 @@ Public Class License
                 moMtx = New Threading.Mutex(False, "IQSLIC")
                 moMtx.WaitOne()
                 SyncLock moSyncLock
-                    i = GET_ERROR_STRING(mintErrorCode, New String(szError), szError.Length())
                     strErrorFromArr = New String(szError)
+                    i = GET_ERROR_STRING(mintErrorCode, strErrorFromArr, szError.Length())
                     If i > 0 Then
-                        ErrorDescription = strErrorFromArr.Substring(1)
+                        ErrorDescription = strErrorFromArr.Substring(0, i)
                     Else
                         ErrorDescription = ""
                     End If
@@ -870,6 +873,9 @@ Public Class License
         LogEvent(Severity, Message, False)
     End Sub
     Private Sub LogEvent(Severity As Utility.EventLog.Contract.EventSeverity, Message As String, Force As Boolean)
+        ''' ---------------------------------- EventLogging -- BEGIN
+        moEventLogger.Write(Severity, Message)
+        ''' ---------------------------------- EventLogging -- END
     End Sub
 
 
@@ -898,10 +904,10 @@ Public Class License
         Friend Function ExtractFileName(ByVal Value As String) As String
             Dim strTmp As String = Value
             ' Assumes a four-character extension such as ".LIC"; a value shorter than 4
-            ' characters throws. A backslash at index 0 is not stripped, because the test is p
-            ' > 0.
+            ' characters throws. The folder ends at the last directory separator ("\" on
+            ' Windows); a separator at index 0 is not stripped, because the test is p > 0.
             strTmp = strTmp.Substring(0, strTmp.Length - 4)
-            Dim p As Integer = strTmp.LastIndexOf("\")
+            Dim p As Integer = strTmp.LastIndexOf(IO.Path.DirectorySeparatorChar)
             If p > 0 Then
                 strTmp = strTmp.Substring(p + 1)
             End If
