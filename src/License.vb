@@ -59,8 +59,9 @@ Public Class License
         ''' <summary>
         ''' Fields are laid out in order and must match the native layout exactly: AppName takes
         ''' bytes 0-31, AppTitle 32-95, then four 4-byte integers end at 112. The FieldOffset
-        ''' values record those offsets; resizing a string field shifts every offset after it. ByValTStr keeps at most SizeConst-1 characters plus a
-        ''' terminator, so AppName holds 31 characters.
+        ''' values record those offsets; resizing a string field shifts every offset after it.
+        ''' ByValTStr keeps at most SizeConst-1 characters plus a terminator, so AppName holds 31
+        ''' characters.
         ''' </summary>
         <FieldOffset(0), MarshalAs(UnmanagedType.ByValTStr, SizeConst:=32)>
         Public AppName As String
