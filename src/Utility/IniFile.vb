@@ -49,14 +49,11 @@ Namespace Global.BelviMex.Utility.Settings.Ini
 				intInsert = i
 			ElseIf Value Is Nothing Then
 				Return
+			ElseIf intInsert < 0 Then
+				lstLines.Add("[" & Section & "]")
+				intInsert = lstLines.Count
 			End If
-			If Value IsNot Nothing Then
-				If intInsert < 0 Then
-					lstLines.Add("[" & Section & "]")
-					intInsert = lstLines.Count
-				End If
-				lstLines.Insert(intInsert, Key & "=" & Value)
-			End If
+			If Value IsNot Nothing Then lstLines.Insert(intInsert, Key & "=" & Value)
 			IO.Directory.CreateDirectory(IO.Path.GetDirectoryName(File))
 			IO.File.WriteAllLines(File, lstLines)
 		End Sub

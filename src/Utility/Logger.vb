@@ -18,7 +18,7 @@ Namespace Global.BelviMex.Utility.EventLog
 	''' </summary>
 	Public Class Logger
 		Implements IDisposable
-		Private moLog As Diagnostics.EventLog
+		Private ReadOnly moLog As Diagnostics.EventLog
 
 		Public Sub New(ByVal Source As String)
 			moLog = New Diagnostics.EventLog("Application", ".", Source)
