@@ -24,7 +24,7 @@ Friend Class CaseStudy
 
 		MsgBox("We will now test the IIDMSD1 license." & vbCrLf & "Click OK to continue...")
 
-		Dim intReturn As New MsgBoxResult()
+		Dim intReturn As MsgBoxResult
 		' Starting at Cancel makes the loop run at least once; only a No answer ends it.
 		intReturn = MsgBoxResult.Cancel
 		Do While Not (intReturn = MsgBoxResult.No)
