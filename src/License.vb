@@ -810,8 +810,8 @@ Public Class License
 
     Private Function SortFileList(ByVal Files As String()) As String()
         Dim list As New List(Of String)
-        For Each tm As String In Files
-            list.Add(tm)
+        For Each strFile As String In Files
+            list.Add(strFile)
         Next
         list.Sort(New ValueSorter)
 
